@@ -72,12 +72,12 @@ Public Class clsRun2Core
         ' Keys are tried from the end of the returned list, so with R23.1 then R24.0 listed, R24.0
         ' is checked first. Like "R##*" needs R and two digits, so R9 is skipped.
         For Each strSubKey As String In HKLM.GetSubKeyNames.Reverse
-            If strSubKey Like "R##*" Then
+            If UCase(strSubKey) Like "R##*" Then
                 Dim regkey As Microsoft.Win32.RegistryKey = HKLM.OpenSubKey(strSubKey)
                 For Each acadversion As String In regkey.GetSubKeyNames()
                     ' The first ACAD* product whose AcadLocation is set wins, even if a later key
                     ' also has one.
-                    If acadversion.StartsWith("ACAD") Then
+                    If UCase(acadversion).StartsWith("ACAD") Then
                         Dim AcadLocation As String = regkey.OpenSubKey(acadversion).GetValue("AcadLocation")
                         ' A missing value comes back as Nothing, which VB compares equal to "", so
                         ' products without a location are skipped.
@@ -223,7 +223,7 @@ Public Class StartUp_Class_0
     ''' in that order.
     ''' </summary>
     Public Sub Initialize() Implements Autodesk.AutoCAD.Runtime.IExtensionApplication.Initialize 'Called on netload
-        SharedAssemblyLoadingPatch.Patch(Nothing, Nothing)
+        AssemblyResolution.AssemblyLoader.RegisterResolver(Nothing, Nothing)
         Call StartUp_Class_1.Init()
     End Sub
 
