@@ -15,10 +15,10 @@ using Autodesk.AutoCAD.ApplicationServices;
 using Autodesk.AutoCAD.DatabaseServices;
 using Autodesk.AutoCAD.Runtime;
 using Autodesk.AutoCAD.Geometry;
-using Autodesk.AutoCAD.Colors;
 using BrimeBex;
 using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
+using OpenMode = Autodesk.AutoCAD.DatabaseServices.OpenMode;
 using System.Runtime.CompilerServices;
 namespace BrimeBex
 {
