@@ -4,6 +4,9 @@ using Autodesk.AutoCAD.ApplicationServices;
 using Autodesk.AutoCAD.DatabaseServices;
 using Autodesk.AutoCAD.Geometry;
 
+// The active document is shared by every test, so they run one at a time.
+[assembly: Xunit.CollectionBehavior(DisableTestParallelization = true)]
+
 namespace BrimeBex.Tests
 {
     /// <summary>A new active drawing, built through the stand-in as a plug-in would build one.</summary>

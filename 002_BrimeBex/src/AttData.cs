@@ -10,10 +10,10 @@
 using System;
 using System.Collections.Generic;
 using System.Windows.Forms;
-using Teigha.Runtime;
-using Teigha.DatabaseServices;
-using Bricscad.ApplicationServices;
-using Teigha.Geometry;
+using Autodesk.AutoCAD.Runtime;
+using Autodesk.AutoCAD.DatabaseServices;
+using Autodesk.AutoCAD.ApplicationServices;
+using Autodesk.AutoCAD.Geometry;
 using Toolbox;
 
 
@@ -237,11 +237,11 @@ namespace BrimeBex
 
             if (editedmtextcode == null)
             {
-                editedvalue = AcadAttributeCommons.A(value); ;
+                editedvalue = AcadAttributeCommons.NormalizeText(value); ;
             }
             else
             {
-                editedvalue = AcadAttributeCommons.A(value); ;
+                editedvalue = AcadAttributeCommons.NormalizeText(value); ;
             }
 
             return;

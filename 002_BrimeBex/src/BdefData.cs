@@ -7,10 +7,10 @@
  * first occurrence. ReInit refreshes the stored names from the drawing by handle.
  */
 using System.Collections.Generic;
-using Bricscad.ApplicationServices;
-using Teigha.DatabaseServices; // Database etc
-using Teigha.Geometry; // Point etc
-using Teigha.Runtime;
+using Autodesk.AutoCAD.ApplicationServices;
+using Autodesk.AutoCAD.DatabaseServices; // Database etc
+using Autodesk.AutoCAD.Geometry; // Point etc
+using Autodesk.AutoCAD.Runtime;
 using Toolbox;
 
 namespace BrimeBex

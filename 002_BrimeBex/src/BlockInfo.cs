@@ -2,7 +2,7 @@
  * Plain holder pairing a block's object id with a map from string to string; the map starts empty
  * and both members can be replaced.
  */
-using Teigha.DatabaseServices;
+using Autodesk.AutoCAD.DatabaseServices;
 using System.Collections.Generic;
 
 namespace BrimeBex
