@@ -144,9 +144,10 @@ namespace BrimeBex.Tests
             feet.SetValue("30", null);
             feet.Imperial = true;
             Assert.Equal("2'-6\"", feet.Value);
-            var clone = feet.CloneFor(null);
+            var newParent = Scan().BrefDatas[0];
+            var clone = feet.CloneFor(newParent);
             Assert.IsType<AttData_Ex_Double>(clone);
-            Assert.Null(clone.parent);
+            Assert.Same(newParent, clone.parent);
             Assert.Equal("2'-6\"", clone.Value);
             feet.SetValue(null, null);
             Assert.Equal("1'-6\"", feet.Value);

@@ -69,7 +69,8 @@ Public Class BrimeBexTests
     <Fact>
     Public Sub AppFolderIsMadeInTheUserFolder()
         Dim folder = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "FENROTOR Apps", "FENROTOR Batch Publish")
-        If Directory.Exists(folder) Then Directory.Delete(folder, True)
+        ' Only an empty folder is taken away, so that no user's files are lost.
+        If Directory.Exists(folder) AndAlso Not Directory.EnumerateFileSystemEntries(folder).Any() Then Directory.Delete(folder)
         Assert.Equal(folder, clsRun2Core.GetAppFolderPath())
         Assert.True(Directory.Exists(folder))
     End Sub
