@@ -12,7 +12,7 @@ using Autodesk.AutoCAD.Runtime;
 
 namespace Autodesk.AutoCAD.DatabaseServices
 {
-    public enum OpenMode { ForRead, ForWrite, ForNotify }
+    public enum OpenMode { ForRead, ForWrite }
     public enum AnnotativeStates { NotApplicable, False, True }
     public enum TextHorizontalMode { TextLeft, TextCenter, TextRight, TextAlign, TextMid, TextFit }
     public enum TextVerticalMode { TextBase, TextBottom, TextVerticalMid, TextTop }
@@ -29,7 +29,6 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public bool IsNull => Target == null;
         public bool IsValid => Target != null;
         public bool IsErased => Target != null && Target.IsErased;
-        public Database Database => Target?.Database;
         public RXClass ObjectClass => new RXClass(Target?.DxfName);
         public bool Equals(ObjectId other) => ReferenceEquals(Target, other.Target);
         public override bool Equals(object obj) => obj is ObjectId other && Equals(other);
@@ -48,7 +47,6 @@ namespace Autodesk.AutoCAD.DatabaseServices
 
     public class ObjectIdCollection : List<ObjectId>
     {
-        public ObjectIdCollection() { }
         public ObjectIdCollection(ObjectId[] values) : base(values) { }
     }
 
@@ -64,15 +62,15 @@ namespace Autodesk.AutoCAD.DatabaseServices
             BlockTableId = Add(new BlockTable(), ObjectId.Null);
             LayerTableId = Add(new LayerTable(), ObjectId.Null);
             ((LayerTable)LayerTableId.Target).Add(new LayerTableRecord { Name = "0" });
-            AddSpace(BlockTableRecord.ModelSpace, "Model", 0);
-            AddSpace(BlockTableRecord.PaperSpace, "Layout1", 1);
+            AddSpace(BlockTableRecord.ModelSpace, 0);
+            AddSpace(BlockTableRecord.PaperSpace, 1);
         }
 
-        void AddSpace(string name, string layoutName, int tabOrder)
+        void AddSpace(string name, int tabOrder)
         {
             var space = new BlockTableRecord { Name = name };
-            var id = ((BlockTable)BlockTableId.Target).Add(space);
-            space.LayoutId = Add(new Layout { LayoutName = layoutName, TabOrder = tabOrder, BlockTableRecordId = id }, ObjectId.Null);
+            ((BlockTable)BlockTableId.Target).Add(space);
+            space.LayoutId = Add(new Layout { TabOrder = tabOrder }, ObjectId.Null);
         }
 
         public ObjectId BlockTableId { get; }
@@ -139,7 +137,6 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public AnnotativeStates Annotative { get; set; } = AnnotativeStates.False;
 
         public void UpgradeOpen() { }
-        public void Erase() => Erase(true);
         public void Erase(bool erasing) => IsErased = erasing;
 
         public bool HasContext(ObjectContext context) => contexts.Contains(context);
@@ -286,7 +283,6 @@ namespace Autodesk.AutoCAD.DatabaseServices
         readonly BlockReference owner;
         readonly List<ObjectId> ids = new List<ObjectId>();
         internal AttributeCollection(BlockReference owner) { this.owner = owner; }
-        public int Count => ids.Count;
 
         public ObjectId AppendAttribute(AttributeReference attributeReference)
         {
@@ -325,7 +321,6 @@ namespace Autodesk.AutoCAD.DatabaseServices
     {
         readonly List<ObjectId> records = new List<ObjectId>();
         public ObjectId this[string key] => records.First(id => string.Equals(((SymbolTableRecord)id.Target).Name, key, StringComparison.OrdinalIgnoreCase));
-        public bool Has(string key) => records.Any(id => string.Equals(((SymbolTableRecord)id.Target).Name, key, StringComparison.OrdinalIgnoreCase));
 
         public ObjectId Add(SymbolTableRecord value)
         {
@@ -369,9 +364,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
 
     public class Layout : DBObject
     {
-        public string LayoutName { get; set; }
         public int TabOrder { get; set; }
-        public ObjectId BlockTableRecordId { get; set; }
     }
 
     public class DBDictionary : DBObject, IEnumerable
@@ -381,13 +374,12 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public ObjectId GetAt(string entryName) => entries[entryName];
         public ObjectId SetAt(string searchKey, DBObject newValue) => entries[searchKey] = newValue.Database != null ? newValue.ObjectId : Database.Add(newValue, ObjectId);
         public void Remove(string key) => entries.Remove(key);
-        public IEnumerator GetEnumerator() => entries.Select(e => new DBDictionaryEntry(e.Key, e.Value)).GetEnumerator();
+        public IEnumerator GetEnumerator() => entries.Values.Select(id => new DBDictionaryEntry(id)).GetEnumerator();
     }
 
     public struct DBDictionaryEntry
     {
-        public DBDictionaryEntry(string key, ObjectId value) { Key = key; Value = value; }
-        public string Key { get; }
+        internal DBDictionaryEntry(ObjectId value) { Value = value; }
         public ObjectId Value { get; }
     }
 
