@@ -1,4 +1,3 @@
-Imports System.Reflection.Emit
 Imports FENROTOR_Batch_Publish_0
 Imports Microsoft.Win32
 Imports ResourceStrings
@@ -6,12 +5,7 @@ Imports ResourceStrings
 Public Class BrimeBexTests
 
     Private Shared Function SaveAssembly(folder As String) As String
-        Dim name = "Probe" & Guid.NewGuid().ToString("N")
-        Directory.CreateDirectory(folder)
-        Dim builder = AppDomain.CurrentDomain.DefineDynamicAssembly(New AssemblyName(name), AssemblyBuilderAccess.Save, folder)
-        builder.DefineDynamicModule(name, name & StringTable.GetString46())
-        builder.Save(name & StringTable.GetString46())
-        Return builder.FullName
+        Return EmittedAssembly.Save("Probe" & Guid.NewGuid().ToString("N"), folder)
     End Function
 
     <Fact>
