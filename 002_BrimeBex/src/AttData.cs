@@ -402,7 +402,7 @@ namespace BrimeBex
             else
             {
                 // hasformat cannot be determined by the Text Class
-                mtextCode = mValue;
+                mtextCode = attref.TextString;
                 if (attref.HasFields)
                 {
                     ObjectId fieldId = attref.GetField();
@@ -465,10 +465,11 @@ namespace BrimeBex
 
             mValue = textstring;
             mtextCode = textcodestring;
-            hasFields = AcadAttributeCommons.TextStringHasFormat(mtextCode);
+            hasFields = AcadAttributeCommons.TextStringHasFields(mtextCode);
+            hasformat = AcadAttributeCommons.TextStringHasFormat(mtextCode);
             layer = attdef.Layer;
 
-            if (!hasFields) mtextCode = null;
+            if (!hasFields && !hasformat) mtextCode = null;
             editedmtextcode = mtextCode;
             handle = attdef.Handle;
 
@@ -633,8 +634,9 @@ namespace BrimeBex
                         break;
                 }
             }
-            catch 
+            catch (System.Exception e)
             {
+                DwgData.pLogging("Exception while updating " + tag + "!\n " + e.Message, true);
             }
             
         }

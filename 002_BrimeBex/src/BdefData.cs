@@ -92,85 +92,90 @@ namespace BrimeBex
 
             DocumentLock dl = null ;
             // The document is locked only when the drawing has an open document, and the lock is
-            // released after sorting.
+            // released after sorting, or when the scan fails.
             if (mDwg.Document != null) dl = mDwg.Document.LockDocument();
 
 
 
-            BlockTable blockTable = mDwg.Blocks(OpenMode.ForWrite);
+            try
+            {
+                BlockTable blockTable = mDwg.Blocks(OpenMode.ForWrite);
 
-            // The definition is looked up by BlockName, not by handle.
-            BlockTableRecord mBlock = (BlockTableRecord)tr.GetObject(blockTable[BlockName], OpenMode.ForRead);
-            mBlock.UpgradeOpen();
+                // The definition is looked up by BlockName, not by handle.
+                BlockTableRecord mBlock = (BlockTableRecord)tr.GetObject(blockTable[BlockName], OpenMode.ForRead);
+                mBlock.UpgradeOpen();
 
-            ObjectIdCollection bz;
-           // Without a selection all references of the definition are taken; with one, the
-           // selected ids are used and filtered below.
-           if (ss_ObjIds == null)
-               bz = mBlock.GetBlockReferenceIds(true, true);
-           else
-               bz = new ObjectIdCollection(ss_ObjIds);
+                ObjectIdCollection bz;
+               // Without a selection all references of the definition are taken; with one, the
+               // selected ids are used and filtered below.
+               if (ss_ObjIds == null)
+                   bz = mBlock.GetBlockReferenceIds(true, true);
+               else
+                   bz = new ObjectIdCollection(ss_ObjIds);
 
-           bool firstNonnattref = false;
-           int cnt_nonAttRef = 0;
-           foreach (ObjectId id in bz)
-           {
-               // Selected objects that are not inserts are skipped, and the loop stops once
-               // Canceled is set.
-               if (ss_ObjIds != null && id.ObjectClass.DxfName != "INSERT")
-                   continue;
-               if (dgvAttributesSpreadsheet.Canceled) break;
-               BlockReference refBlk = (BlockReference)tr.GetObject(id, OpenMode.ForRead);
+               bool firstNonnattref = false;
+               int cnt_nonAttRef = 0;
+               foreach (ObjectId id in bz)
+               {
+                   // Selected objects that are not inserts are skipped, and the loop stops once
+                   // Canceled is set.
+                   if (ss_ObjIds != null && id.ObjectClass.DxfName != "INSERT")
+                       continue;
+                   if (dgvAttributesSpreadsheet.Canceled) break;
+                   BlockReference refBlk = (BlockReference)tr.GetObject(id, OpenMode.ForRead);
 
-                AcadBlockReference mAcadBlockRef =  new AcadBlockReference( refBlk, mDwg);
-                BrefData mBrefData=null;
-                if (ss_ObjIds != null)
-                {
-                    // From a selection only inserts of this definition are kept.
-                    if (refBlk.BlockTableRecord == mBlock.Id)
-                        mBrefData = new BrefData(this, mAcadBlockRef, firstNonnattref);
-                }
-                else
-                    mBrefData = new BrefData(this, mAcadBlockRef, firstNonnattref);
-
-
-                if (mBrefData != null)
-                {
-                    // firstNonnattref turns true at the first reference without synced attributes
-                    // and then stays true.
-                    if (mBrefData.attDatasSynced.Count == 0 && firstNonnattref == false)
-                        firstNonnattref = true;// this is a non sync counter/index
-
-                    if (parent.ae)
+                    AcadBlockReference mAcadBlockRef =  new AcadBlockReference( refBlk, mDwg);
+                    BrefData mBrefData=null;
+                    if (ss_ObjIds != null)
                     {
-                        // Once firstNonnattref is set, ten references in a row without attributes
-                        // end the scan with a message. A reference with attributes sets the
-                        // counter to -1, which stops counting for the rest of the loop; e.g. nine
-                        // empty inserts and then one with attributes means no cut-off at all.
-                        if (mBrefData.attDatas.Count == 0 && cnt_nonAttRef >= 0 && firstNonnattref)
+                        // From a selection only inserts of this definition are kept.
+                        if (refBlk.BlockTableRecord == mBlock.Id)
+                            mBrefData = new BrefData(this, mAcadBlockRef, firstNonnattref);
+                    }
+                    else
+                        mBrefData = new BrefData(this, mAcadBlockRef, firstNonnattref);
+
+
+                    if (mBrefData != null)
+                    {
+                        // firstNonnattref turns true at the first reference without synced attributes
+                        // and then stays true.
+                        if (mBrefData.attDatasSynced.Count == 0 && firstNonnattref == false)
+                            firstNonnattref = true;// this is a non sync counter/index
+
+                        if (parent.ae)
                         {
-                            cnt_nonAttRef++;
-                            if (cnt_nonAttRef >= 10)
+                            // Once firstNonnattref is set, ten references in a row without attributes
+                            // end the scan with a message. A reference with attributes sets the
+                            // counter to -1, which stops counting for the rest of the loop; e.g. nine
+                            // empty inserts and then one with attributes means no cut-off at all.
+                            if (mBrefData.attDatas.Count == 0 && cnt_nonAttRef >= 0 && firstNonnattref)
                             {
-                                parent.A("Block: " + BlockName);
-                                parent.A(bz.Count.ToString() + " inserted blocks found.");
-                                parent.A("Quick Scan: 10 non-attributed block found in sequence. The rest of the blocks are omitted.");
-                                break;
+                                cnt_nonAttRef++;
+                                if (cnt_nonAttRef >= 10)
+                                {
+                                    parent.A("Block: " + BlockName);
+                                    parent.A(bz.Count.ToString() + " inserted blocks found.");
+                                    parent.A("Quick Scan: 10 non-attributed block found in sequence. The rest of the blocks are omitted.");
+                                    break;
+                                }
+                            }
+                            else
+                            {
+                                cnt_nonAttRef = -1;
                             }
                         }
-                        else
-                        {
-                            cnt_nonAttRef = -1;
-                        }
+                        // AddBref still drops references with no attribute entries.
+                        AddBref(mBrefData);
                     }
-                    // AddBref still drops references with no attribute entries.
-                    AddBref(mBrefData);
                 }
+               // Sorted once after the loop; references with no layout (-1) go last.
+               BrefDatas.Sort(new Sorting.LayoutComparer());
             }
-           // Sorted once after the loop; references with no layout (-1) go last.
-           BrefDatas.Sort(new Sorting.LayoutComparer());
-
-           if (dl != null) dl.Dispose();
+            finally
+            {
+                if (dl != null) dl.Dispose();
+            }
        }
 
         internal void AddBref(BrefData b)

@@ -111,6 +111,10 @@ namespace BrimeBex.Tests
             Assert.Equal(new[] { "2", "A\\PB" }, attributes.Take(2).Select(a => a.TextString));
             Assert.False(entries[0].IsModified);
             Assert.Equal(new object[] { "2", "A\r\nB" }, cells.Take(2).Select(c => c.Value));
+
+            var fromDefinition = new AttData(secondA, null, 1, "bold", "\\Lbold");
+            Assert.False(fromDefinition.hasFields);
+            Assert.Equal("\\Lbold", fromDefinition.editedmtextcode);
         }
 
         [Fact]
