@@ -14,6 +14,8 @@ Public Class AssemblyLoaderTests
             AssemblyLoader.RegisterResolver()
             Dim loaded = Assembly.Load(fullName)
             Assert.Equal(first, Path.GetDirectoryName(loaded.Location))
+            Dim simpleName = New AssemblyName(EmittedAssembly.Save("Simple" & Guid.NewGuid().ToString("N"), second)).Name
+            Assert.Equal(second, Path.GetDirectoryName(Assembly.Load(simpleName).Location))
             Assert.Throws(Of FileNotFoundException)(Function() Assembly.Load(New AssemblyName("Missing" & Guid.NewGuid().ToString("N")) With {.Version = New Version(1, 0)}))
         Finally
             LoadSharedDlls.ExtraFolders.Remove(first)

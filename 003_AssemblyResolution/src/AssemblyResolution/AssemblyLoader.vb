@@ -43,9 +43,10 @@ Namespace AssemblyResolution
 
         Private Function ResolveAssembly(sender As Object, args As ResolveEventArgs) As Assembly
             Dim result As Assembly
-            ' The simple name is the text of args.Name before the first occurrence of entry 43.
-            ' Nothing after it plays any part in the search.
-            Dim assemblyName As String = args.Name.Substring(0, args.Name.IndexOf(StringTable.GetString43()))
+            ' The simple name is the text of args.Name before the first occurrence of entry 43, or
+            ' all of it when entry 43 does not occur. Nothing after it plays any part in the search.
+            Dim separatorIndex As Integer = args.Name.IndexOf(StringTable.GetString43())
+            Dim assemblyName As String = If(separatorIndex < 0, args.Name, args.Name.Substring(0, separatorIndex))
             ' Names ending in entry 44 or entry 45 are declined at once with Nothing, so no disk
             ' search is made for them.
             If assemblyName.EndsWith(StringTable.GetString44()) Then
