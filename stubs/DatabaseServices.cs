@@ -402,7 +402,8 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public object Value { get; private set; }
         public FieldEvaluationStatusResult EvaluationStatus { get; private set; } = new FieldEvaluationStatusResult(FieldEvaluationStatus.NotYetEvaluated);
         public string GetFieldCode() => code;
-        public string GetFieldCode(FieldCodeFlags flags) => code;
+        /// <summary>With EvaluatedText, the field's value as the text shows it (empty before it is evaluated); else its code.</summary>
+        public string GetFieldCode(FieldCodeFlags flags) => (flags & FieldCodeFlags.EvaluatedText) != 0 ? GetStringValue() ?? "" : code;
         public string GetStringValue() => Value as string;
 
         public void SetFieldCode(string fieldCode)

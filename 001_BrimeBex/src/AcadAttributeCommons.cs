@@ -431,20 +431,20 @@ namespace BrimeBex
 							if (newattref.IsMTextAttribute)
 							{
 								// For a multiline attribute, the inner MText is moved to the
-								// attribute's position and given the block reference's scales.
-								// UpdateMTextAttribute then applies the change.
+								// attribute's position, given the block reference's scales and set
+								// back on the attribute. UpdateMTextAttribute then applies the change.
 								MText newmt = newattref.MTextAttribute;
 								newmt.Location = newattref.Position;
 								newmt.Annotative = AnnotativeStates.False;
-								newattref.MTextAttribute = newmt;
 								newmt.ForceAnnoAllVisible = true;
 								foreach (AnnotationScale acs in occ)
 								{
 									if (bref.HasContext(acs))
 									{
-										newattref.MTextAttribute.AddContext(acs);
+										newmt.AddContext(acs);
 									}
 								}
+								newattref.MTextAttribute = newmt;
 
 								newattref.UpdateMTextAttribute();
 							}
@@ -479,7 +479,8 @@ namespace BrimeBex
 		/// <summary>
 		/// Scans every block table record in db, including layouts. A field code from an entity's
 		/// field dictionary takes priority. Otherwise the entry holds MText contents or definition
-		/// text, and block references add each attribute reference under that reference's own id.
+		/// text, and block references add each attribute reference's text, with its field codes,
+		/// under that reference's own id.
 		/// </summary>
 		public static void GetAllEntitiesWithFieldCodes(Database db)
 		{
@@ -512,7 +513,7 @@ namespace BrimeBex
 													// Dictionary.Add throws on a second field for the
 													// same entity; the catch swallows that, so only the
 													// first field code found per entity is kept.
-													string fieldCode = fld.GetFieldCode(FieldCodeFlags.EvaluatedText | FieldCodeFlags.EscapeBackslash);
+													string fieldCode = fld.GetFieldCode(FieldCodeFlags.FieldCode | FieldCodeFlags.EscapeBackslash);
 													idsAndTextStrings.Add(id, fieldCode);
 												}
 											}
@@ -555,7 +556,7 @@ namespace BrimeBex
 												AttributeReference attref = tran.GetObject(attrefId, OpenMode.ForRead) as AttributeReference;
 												if ((DisposableWrapper)attref != (DisposableWrapper)null)
 												{
-													string sTextString = attref.TextString;
+													string sTextString = attref.getTextWithFieldCodes();
 													if (!(idsAndTextStrings.ContainsKey(attrefId)))
 													{
 														idsAndTextStrings.Add(attrefId, sTextString);
@@ -576,7 +577,7 @@ namespace BrimeBex
 		/// <summary>
 		/// Both ids are turned into strings with that prefix and the opening parenthesis removed.
 		/// Every snapshot entry whose text contains the old string is opened for write and has it
-		/// replaced with the new string.
+		/// replaced with the new string, in its field's code when it has a field.
 		/// </summary>
 		public static void UpdateFieldCodeReference(ObjectId oldId, ObjectId newId, Transaction tran)
 		{
@@ -586,37 +587,37 @@ namespace BrimeBex
 			{
 				Entity ent = tran.GetObject(idAndstr.Key, OpenMode.ForWrite) as Entity;
 				MText mt = ent as MText;
-				if (mt != null)
+				if (mt != null && !mt.HasFields)
 				{
 					mt.Contents = mt.Contents.Replace(oldIdString, newIdString);
 				}
 				else
 				{
 					AttributeDefinition adef = ent as AttributeDefinition;
-					if (adef != (DisposableWrapper)null)
+					if (adef != (DisposableWrapper)null && !adef.HasFields)
 					{
 						adef.TextString = adef.TextString.Replace(oldIdString, newIdString);
 					}
 					else
 					{
 						AttributeReference attref = ent as AttributeReference;
-						if (attref != (DisposableWrapper)null)
+						if (attref != (DisposableWrapper)null && !attref.HasFields)
 						{
 							attref.TextString = attref.TextString.Replace(oldIdString, newIdString);
 						}
 						else
 						{
-							DBText dBText = ent as DBText;
-							if (dBText != (DisposableWrapper)null)
+							if (ent.HasFields)
 							{
-								// For single-line text, the id is replaced inside the attached
-								// field's code, and the _FldIdWithT tag is switched to
-								// _FldIdWithoutT before the code is set back.
-								ObjectId fldid = dBText.GetField();
+								// For text with a field, whose shown text is the field's value,
+								// the id is replaced inside the attached field's code, and the
+								// _FldIdWithT tag is switched to _FldIdWithoutT before the code is
+								// set back.
+								ObjectId fldid = ent.GetField();
 								Field fld = tran.GetObject(fldid, OpenMode.ForWrite) as Field;
 								string fldCode = fld.GetFieldCode();
 								fldCode = fldCode.Replace(oldIdString, newIdString);
-								fldCode = fldCode.Replace("%<" + "\\_FldIdWithT", "%<" + "\\_FldIdWithoutT") + ">%";
+								fldCode = fldCode.Replace("%<" + "\\_FldIdWithT", "%<" + "\\_FldIdWithoutT");
 								fld.SetFieldCode(fldCode);
 							}
 						}

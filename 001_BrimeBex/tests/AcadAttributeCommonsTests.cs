@@ -89,14 +89,23 @@ namespace BrimeBex.Tests
             var reference = d.Insert(d.Space(), block, 0, "A=old");
             var link = new MText { Contents = "see " + TestDrawing.FieldOn(d.Attributes(reference)[0]) };
             var text = new DBText();
+            var fielded = new MText();
+            var other = d.Attributes(d.Insert(d.Space(), block, 5, "A="))[0];
             d.Space().AppendEntity(link);
             d.Space().AppendEntity(text);
-            text.SetField(new Field(TestDrawing.FieldOn(d.Attributes(reference)[0])));
+            d.Space().AppendEntity(fielded);
+            foreach (var entity in new Entity[] { text, fielded, other })
+            {
+                var field = new Field(TestDrawing.FieldOn(d.Attributes(reference)[0]));
+                entity.SetField(field);
+                field.Evaluate();
+            }
             AcadAttributeCommons.GetAllEntitiesWithFieldCodes(d.Db);
             AcadAttributeCommons.AttributesSYNC(block, reference, d.Tr);
             var newId = TestDrawing.FieldOn(d.Attributes(reference)[0]);
             Assert.Equal("see " + newId, link.Contents);
             Assert.StartsWith(newId, text.getTextWithFieldCodes());
+            Assert.Equal(new[] { newId, newId }, new[] { fielded.getMTextWithFieldCodes(), other.getTextWithFieldCodes() });
         }
 
         [Fact]
