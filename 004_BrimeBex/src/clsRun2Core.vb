@@ -71,25 +71,32 @@ Public Class clsRun2Core
 
         ' Keys are tried from the end of the returned list, so with R23.1 then R24.0 listed, R24.0
         ' is checked first. Like "R##*" needs R and two digits, so R9 is skipped.
-        For Each strSubKey As String In HKLM.GetSubKeyNames.Reverse
-            If UCase(strSubKey) Like "R##*" Then
-                Dim regkey As Microsoft.Win32.RegistryKey = HKLM.OpenSubKey(strSubKey)
-                For Each acadversion As String In regkey.GetSubKeyNames()
-                    ' The first ACAD* product whose AcadLocation is set wins, even if a later key
-                    ' also has one.
-                    If UCase(acadversion).StartsWith("ACAD") Then
-                        Dim AcadLocation As String = regkey.OpenSubKey(acadversion).GetValue("AcadLocation")
-                        ' A missing value comes back as Nothing, which VB compares equal to "", so
-                        ' products without a location are skipped.
-                        If AcadLocation <> "" Then
-                            ' The file name is appended without checking that the file exists.
-                            AcadLocation = Path.Combine(AcadLocation, "accoreconsole.exe")
-                            Return AcadLocation
-                        End If
-                    End If
-                Next
-            End If
-        Next
+        ' Each opened key is closed when its Using block is left, also by Return.
+        Using HKLM
+            For Each strSubKey As String In HKLM.GetSubKeyNames.Reverse
+                If UCase(strSubKey) Like "R##*" Then
+                    Using regkey As Microsoft.Win32.RegistryKey = HKLM.OpenSubKey(strSubKey)
+                        For Each acadversion As String In regkey.GetSubKeyNames()
+                            ' The first ACAD* product whose AcadLocation is set wins, even if a later key
+                            ' also has one.
+                            If UCase(acadversion).StartsWith("ACAD") Then
+                                Dim AcadLocation As String
+                                Using productKey As Microsoft.Win32.RegistryKey = regkey.OpenSubKey(acadversion)
+                                    AcadLocation = productKey.GetValue("AcadLocation")
+                                End Using
+                                ' A missing value comes back as Nothing, which VB compares equal to "", so
+                                ' products without a location are skipped.
+                                If AcadLocation <> "" Then
+                                    ' The file name is appended without checking that the file exists.
+                                    AcadLocation = Path.Combine(AcadLocation, "accoreconsole.exe")
+                                    Return AcadLocation
+                                End If
+                            End If
+                        Next
+                    End Using
+                End If
+            Next
+        End Using
         Return Nothing
     End Function
 
