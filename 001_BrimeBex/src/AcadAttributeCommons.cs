@@ -53,9 +53,6 @@ namespace BrimeBex
 		/// </summary>
 		public static bool TextStringHasFormat(string textstring)
 		{
-			string sListItem;
-			List<string>.Enumerator enumerator;
-
 			if (textstring == null)
 			{
 				return false;
@@ -66,10 +63,8 @@ namespace BrimeBex
 				sFormatCodes = new List<string>() { MText.StackStart, MText.FontChange, MText.ObliqueChange, MText.WidthChange, MText.HeightChange, MText.ColorChange, MText.UnderlineOn, MText.AlignChange, MText.OverlineOn, MText.NonBreakSpace };
 				sFormatCodes.Add(MText.StrikethroughOn);
 			}
-			enumerator = sFormatCodes.GetEnumerator();
-			while (enumerator.MoveNext())
+			foreach (string sListItem in sFormatCodes)
 			{
-				sListItem = enumerator.Current;
 				if (textstring.Contains(sListItem))
 				{
 					return true;
@@ -133,7 +128,7 @@ namespace BrimeBex
 		public static AttributeDefinition FindAttributeDef(AttributeReference attref, BlockReference bref, AcadDrawing mDwg)
 		{
 			Transaction tran = mDwg.Transaction;
-			BlockTableRecord btr = (BlockTableRecord)tran.GetObject(((BlockTable)(mDwg.Blocks((OpenMode)OpenMode.ForRead)))[bref.Name], OpenMode.ForRead);
+			BlockTableRecord btr = (BlockTableRecord)tran.GetObject(mDwg.Blocks(OpenMode.ForRead)[bref.Name], OpenMode.ForRead);
 			AttributeCollection attcoll = bref.AttributeCollection;
 			List<string> lstAttTags = new List<string>();
 			List<string> lstADefTags = new List<string>();
@@ -150,7 +145,7 @@ namespace BrimeBex
 					AttributeReference acref = (AttributeReference)tran.GetObject(attrefid, OpenMode.ForRead);
 					tag = acref.Tag.ToUpper();
 					lstAttTags.Add(tag);
-					if ((DisposableWrapper)acref == (DisposableWrapper)attref)
+					if (acref == attref)
 					{
 						foreach (string s in lstAttTags)
 						{
@@ -173,7 +168,7 @@ namespace BrimeBex
 					// Constant definitions are not counted, so the definition-side count follows
 					// the same numbering as the reference side. Objects that fail to open are
 					// skipped silently.
-					if ((DisposableWrapper)adef != (DisposableWrapper)null && !adef.Constant)
+					if (adef != null && !adef.Constant)
 					{
 						adeftag = adef.Tag.ToUpper();
 						lstADefTags.Add(adeftag);
@@ -246,7 +241,7 @@ namespace BrimeBex
 					adef = tran.GetObject(attdefid, OpenMode.ForRead, true) as AttributeDefinition;
 					// Unlike FindAttributeDef, invisible definitions are left out here, so
 					// references belonging to them go unpaired and are erased below.
-					if ((DisposableWrapper)adef != (DisposableWrapper)null && !adef.Constant && !adef.Invisible)
+					if (adef != null && !adef.Constant && !adef.Invisible)
 					{
 						adeftag = adef.Tag.ToUpper();
 						// j is this definition's occurrence of its tag, and k counts references
@@ -350,7 +345,7 @@ namespace BrimeBex
 				// A new reference is built for every definition unless keepExistingFound is set
 				// and a paired reference exists. With that flag, only missing attributes are
 				// added.
-				if (!((DisposableWrapper)attref != (DisposableWrapper)null & keepExistingFound))
+				if (!(attref != null & keepExistingFound))
 				{
 					AttributeReference newattref = new AttributeReference();
 					bool wasAnnotative = false;
@@ -375,7 +370,7 @@ namespace BrimeBex
 
 						// With preserveDestinationStyle, placement, style, height, alignment and
 						// thickness are taken from the old reference instead of the definition.
-						if (preserveDestinationStyle && (DisposableWrapper)attref != (DisposableWrapper)null)
+						if (preserveDestinationStyle && attref != null)
 						{
 							newattref.AlignmentPoint = attref.AlignmentPoint;
 							newattref.TextStyleId = attref.TextStyleId;
@@ -391,7 +386,7 @@ namespace BrimeBex
 						tran.AddNewlyCreatedDBObject(newattref, true);
 						newattref.UpgradeOpen();
 						// Now that it is appended we can set the string
-						if ((DisposableWrapper)attref != (DisposableWrapper)null)
+						if (attref != null)
 						{
 
 							string attText;
@@ -508,7 +503,7 @@ namespace BrimeBex
 											{
 												ObjectId fieldid = item.Value;
 												Field fld = tran.GetObject(fieldid, OpenMode.ForRead) as Field;
-												if ((DisposableWrapper)fld != (DisposableWrapper)null)
+												if (fld != null)
 												{
 													// Dictionary.Add throws on a second field for the
 													// same entity; the catch swallows that, so only the
@@ -527,39 +522,36 @@ namespace BrimeBex
 							MText mt = ent as MText;
 							if (mt != null)
 							{
-								string sContents = mt.Contents;
 								if (!(idsAndTextStrings.ContainsKey(id)))
 								{
-									idsAndTextStrings.Add(id, sContents);
+									idsAndTextStrings.Add(id, mt.Contents);
 								}
 							}
 							else
 							{
 								AttributeDefinition adef = ent as AttributeDefinition;
-								if (adef != (DisposableWrapper)null)
+								if (adef != null)
 								{
-									string sTextString = adef.TextString;
 									if (!(idsAndTextStrings.ContainsKey(id)))
 									{
-										idsAndTextStrings.Add(id, sTextString);
+										idsAndTextStrings.Add(id, adef.TextString);
 									}
 								}
 								else
 								{
 									BlockReference bref = ent as BlockReference;
-									if (bref != (DisposableWrapper)null)
+									if (bref != null)
 									{
 										foreach (ObjectId attrefId in bref.AttributeCollection)
 										{
 											if (!(attrefId.IsErased))
 											{
 												AttributeReference attref = tran.GetObject(attrefId, OpenMode.ForRead) as AttributeReference;
-												if ((DisposableWrapper)attref != (DisposableWrapper)null)
+												if (attref != null)
 												{
-													string sTextString = attref.getTextWithFieldCodes();
 													if (!(idsAndTextStrings.ContainsKey(attrefId)))
 													{
-														idsAndTextStrings.Add(attrefId, sTextString);
+														idsAndTextStrings.Add(attrefId, attref.getTextWithFieldCodes());
 													}
 												}
 											}
@@ -594,14 +586,14 @@ namespace BrimeBex
 				else
 				{
 					AttributeDefinition adef = ent as AttributeDefinition;
-					if (adef != (DisposableWrapper)null && !adef.HasFields)
+					if (adef != null && !adef.HasFields)
 					{
 						adef.TextString = adef.TextString.Replace(oldIdString, newIdString);
 					}
 					else
 					{
 						AttributeReference attref = ent as AttributeReference;
-						if (attref != (DisposableWrapper)null && !attref.HasFields)
+						if (attref != null && !attref.HasFields)
 						{
 							attref.TextString = attref.TextString.Replace(oldIdString, newIdString);
 						}
@@ -636,7 +628,7 @@ namespace BrimeBex
 		public static List<ObjectId> GetMLeaderAttributes(MLeader leader, Transaction tran, ref ObjectId bdefID, List<string> textstrings = null, List<string> textcodestrings = null)
 		{
 			bdefID = ObjectId.Null;
-			if ((DisposableWrapper)leader != (DisposableWrapper)null && leader.BlockContentId != ObjectId.Null)
+			if (leader != null && leader.BlockContentId != ObjectId.Null)
 			{
 				List<ObjectId> lst = new List<ObjectId>();
 				bdefID = leader.BlockContentId;
@@ -646,22 +638,19 @@ namespace BrimeBex
 					foreach (ObjectId attdefId in btr)
 					{
 						AttributeDefinition adef = tran.GetObject(attdefId, OpenMode.ForRead) as AttributeDefinition;
-						if ((DisposableWrapper)adef != (DisposableWrapper)null && !adef.Constant)
+						if (adef != null && !adef.Constant)
 						{
 							AttributeReference attref = leader.GetBlockAttribute(attdefId);
-							if ((DisposableWrapper)attref != (DisposableWrapper)null)
+							if (attref != null)
 							{
 								lst.Add(attdefId);
-								string sGetString;
 								if (textstrings != null)
 								{
-									sGetString = attref.TextString;
-									textstrings.Add(sGetString);
+									textstrings.Add(attref.TextString);
 								}
 								if (textcodestrings != null)
 								{
-									sGetString = attref.getTextWithFieldCodes();
-									textcodestrings.Add(sGetString);
+									textcodestrings.Add(attref.getTextWithFieldCodes());
 								}
 							}
 						}
@@ -680,28 +669,16 @@ namespace BrimeBex
 		/// </summary>
 		public static void SetTextForAttribute(AttributeReference newattref, string textcode, Transaction tran, bool skipfield = false)
 		{
-			if (textcode == "")
-			{
-				newattref.TextString = textcode;
-			}
-			else if (skipfield)
+			if (textcode == "" || skipfield)
 			{
 				newattref.TextString = textcode;
 			}
 			else
 			{
 				Field fld = new Field(textcode);
-				if (newattref.IsMTextAttribute)
-				{
-					newattref.SetField(fld);
-				}
-				else
-				{
-					newattref.SetField(fld);
-				}
+				newattref.SetField(fld);
 				try
 				{
-					AcadDrawing work = new AcadDrawing(fld.Database, tran);
 					if (newattref.ObjectId != ObjectId.Null)
 					{
 						// The field is registered with the transaction only when the attribute is
@@ -709,7 +686,7 @@ namespace BrimeBex
 						// calling here.
 						tran.AddNewlyCreatedDBObject(fld, true);
 					}
-					if ((DisposableWrapper)fld.Database == (DisposableWrapper)Commons1.ThisDatabase())
+					if (fld.Database == Commons1.ThisDatabase())
 					{
 						fld.Evaluate();
 					}
@@ -720,10 +697,9 @@ namespace BrimeBex
 					// A field outside the current drawing's database is never evaluated, and it is
 					// treated like a failed evaluation. Throwing sends both cases to the
 					// literal-text branch below.
-					if (!((DisposableWrapper)fld.Database == (DisposableWrapper)Commons1.ThisDatabase()) || fld.EvaluationStatus.Status != FieldEvaluationStatus.Success)
+					if (!(fld.Database == Commons1.ThisDatabase()) || fld.EvaluationStatus.Status != FieldEvaluationStatus.Success)
 					{
-						string s="Evaluating field failed";
-						throw new System.Exception(s);
+						throw new System.Exception("Evaluating field failed");
 					}
 				}
 				catch (System.Exception)
