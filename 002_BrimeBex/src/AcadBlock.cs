@@ -48,7 +48,7 @@ namespace BrimeBex
         /// <summary>
         /// Sets the reference's dynamic property of that name to the value.
         /// </summary>
-        public void GetDynProp(string name, object value)
+        public void SetDynProp(string name, object value)
         {
             foreach (DynamicBlockReferenceProperty property in BlockReference.DynamicBlockReferencePropertyCollection)
             {

@@ -117,9 +117,9 @@ namespace BrimeBex
         /// <summary>
         /// Subclasses override this so that cloning keeps the runtime type.
         /// </summary>
-        internal virtual AttData CloneFor(BrefData a)
+        internal virtual AttData CloneFor(BrefData newparent)
         {
-            return new AttData(this, a);
+            return new AttData(this, newparent);
         }
 
         /// <summary>
@@ -157,9 +157,9 @@ namespace BrimeBex
         /// <summary>
         /// Replaces the stored value without touching the pending edit or the raw code.
         /// </summary>
-        internal void SetRawValue(string a)
+        internal void SetRawValue(string value)
         {
-            mValue = a;
+            mValue = value;
         }
    
 
@@ -340,9 +340,9 @@ namespace BrimeBex
         /// <summary>
         /// Bare constructor for subclasses that fill their own fields; the handle stays zero.
         /// </summary>
-        internal AttData(BrefData a)
+        internal AttData(BrefData brefD)
         {
-            parent = a;
+            parent = brefD;
         }
 
         /// <summary>
@@ -510,13 +510,13 @@ namespace BrimeBex
         {
             try
             {
-                bool c = false;
+                bool flag = false;
                 double d = 0;
                 if (editedvalue != null)
                 {
                     try
                     {
-                        d = Toolbox.Commons4.ValX(editedvalue, ref c);
+                        d = Toolbox.Commons4.ValX(editedvalue, ref flag);
                         editedvalue = dgvAttributesSpreadsheet.ValueToString(d, Imperial);
                     }
                     catch
@@ -541,9 +541,9 @@ namespace BrimeBex
             mDoubleValue = clonefrom.mDoubleValue;
             imperial = clonefrom.imperial;
         }
-        internal override AttData CloneFor(BrefData a)
+        internal override AttData CloneFor(BrefData newparent)
         {
-            return new AttData_Ex_Double(this, a);
+            return new AttData_Ex_Double(this, newparent);
         }
         public AttData_Ex_Double(BrefData brefD,double Value, string ColumnHeaderAsTag, bool? Imperial =null):base(brefD)
         {
@@ -564,10 +564,10 @@ namespace BrimeBex
 
         public override void ChangeApplied()
         {
-            bool the = false;
+            bool flag = false;
             // Converts the effective value back into mDoubleValue and reformats it; e.g. an edit
             // of "12.5" gives mDoubleValue 12.5 and mValue its formatted text.
-            mDoubleValue = Commons4.ValX(Value,ref the );
+            mDoubleValue = Commons4.ValX(Value,ref flag );
             mValue = dgvAttributesSpreadsheet.ValueToString(mDoubleValue,this.Imperial);
             editedvalue = null;
         }
@@ -630,7 +630,7 @@ namespace BrimeBex
                         PositionRefBlock(abref2, pos);
                         break;
                     default:
-                        abref2.GetDynProp(BrefData.TagFromDynamicProp(tag), mDoubleValue);
+                        abref2.SetDynProp(BrefData.TagFromDynamicProp(tag), mDoubleValue);
                         break;
                 }
             }
@@ -666,9 +666,9 @@ namespace BrimeBex
                 : base(clonefrom, newparent)
         { 
         }
-        internal override AttData CloneFor(BrefData a)
+        internal override AttData CloneFor(BrefData newparent)
         {
-            return new AttData_Ex_String(this, a);
+            return new AttData_Ex_String(this, newparent);
         }
         public AttData_Ex_String(BrefData brefD, string Value, string ColumnHeaderAsTag):base(brefD)
         {
@@ -717,7 +717,7 @@ namespace BrimeBex
             Point3d pos = abref2.BlockReference.Position;
             // Sets the dynamic property named by the tag to the effective text, then commits and
             // refreshes the bound cell.
-            abref2.GetDynProp(BrefData.TagFromDynamicProp(tag), Value);
+            abref2.SetDynProp(BrefData.TagFromDynamicProp(tag), Value);
 
 
             ChangeApplied();

@@ -57,7 +57,7 @@ namespace BrimeBex
             // A rename is reported before the stored name is replaced.
             if (BlockName != bd.Name)
             {
-                parent.A("Different block name detected: " + BlockName + " >>> " + bd.Name);
+                parent.Log("Different block name detected: " + BlockName + " >>> " + bd.Name);
             }
 
             var mab = new AcadBlock(bd,mDwg);
@@ -105,17 +105,17 @@ namespace BrimeBex
                 BlockTableRecord mBlock = (BlockTableRecord)tr.GetObject(blockTable[BlockName], OpenMode.ForRead);
                 mBlock.UpgradeOpen();
 
-                ObjectIdCollection bz;
+                ObjectIdCollection brefIds;
                // Without a selection all references of the definition are taken; with one, the
                // selected ids are used and filtered below.
                if (ss_ObjIds == null)
-                   bz = mBlock.GetBlockReferenceIds(true, true);
+                   brefIds = mBlock.GetBlockReferenceIds(true, true);
                else
-                   bz = new ObjectIdCollection(ss_ObjIds);
+                   brefIds = new ObjectIdCollection(ss_ObjIds);
 
                bool firstNonnattref = false;
                int cnt_nonAttRef = 0;
-               foreach (ObjectId id in bz)
+               foreach (ObjectId id in brefIds)
                {
                    // Selected objects that are not inserts are skipped, and the loop stops once
                    // Canceled is set.
@@ -143,7 +143,7 @@ namespace BrimeBex
                         if (mBrefData.attDatasSynced.Count == 0 && firstNonnattref == false)
                             firstNonnattref = true;// this is a non sync counter/index
 
-                        if (parent.ae)
+                        if (parent.quickScan)
                         {
                             // Once firstNonnattref is set, ten references in a row without attributes
                             // end the scan with a message. A reference with attributes sets the
@@ -154,9 +154,9 @@ namespace BrimeBex
                                 cnt_nonAttRef++;
                                 if (cnt_nonAttRef >= 10)
                                 {
-                                    parent.A("Block: " + BlockName);
-                                    parent.A(bz.Count.ToString() + " inserted blocks found.");
-                                    parent.A("Quick Scan: 10 non-attributed block found in sequence. The rest of the blocks are omitted.");
+                                    parent.Log("Block: " + BlockName);
+                                    parent.Log(brefIds.Count.ToString() + " inserted blocks found.");
+                                    parent.Log("Quick Scan: 10 non-attributed block found in sequence. The rest of the blocks are omitted.");
                                     break;
                                 }
                             }

@@ -11,12 +11,12 @@ namespace BrimeBex
         /// Switches on InitBrefs' quick scan, which stops after ten references in a row without
         /// attributes.
         /// </summary>
-        public bool ae;
+        public bool quickScan;
 
         /// <summary>
         /// Adds a line to the log.
         /// </summary>
-        public void A(string message)
+        public void Log(string message)
         {
             pLogging(message, false);
         }

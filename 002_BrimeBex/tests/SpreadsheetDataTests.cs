@@ -65,9 +65,9 @@ namespace BrimeBex.Tests
             d.Space().AppendEntity(text);
             Assert.Same(mine, Scan(mine.ObjectId, other.ObjectId, text.ObjectId).BrefDatas.Single().AcadBlockRef.BlockReference);
 
-            dwgData.ae = true;
+            dwgData.quickScan = true;
             Assert.Contains("Quick Scan: 10 non-attributed block found in sequence.", Log(() => Assert.Empty(Scan().BrefDatas)));
-            dwgData.ae = false;
+            dwgData.quickScan = false;
             Assert.Single(Scan().BrefDatas);
 
             dgvAttributesSpreadsheet.Canceled = true;
