@@ -182,10 +182,6 @@ namespace BrimeBex
         /// <param name="cell"></param>
         public virtual void LoadToCell(DataGridViewCell cell , DataGridViewCellStyle style_cellhasformatorfield)
         {
-            if(AllowedValues!=null)
-            {
-                var vc=AllowedValues.Count;
-            }
             // Shows the effective value, pending edit first. The Tag lets grid handlers reach this
             // object, and mCell lets later writes update the cell.
             cell.Value = Value;
@@ -235,14 +231,7 @@ namespace BrimeBex
                 return;
             }
 
-            if (editedmtextcode == null)
-            {
-                editedvalue = AcadAttributeCommons.NormalizeText(value); ;
-            }
-            else
-            {
-                editedvalue = AcadAttributeCommons.NormalizeText(value); ;
-            }
+            editedvalue = AcadAttributeCommons.NormalizeText(value);
 
             return;
         }
@@ -295,7 +284,6 @@ namespace BrimeBex
 
             // get a MText or Text to set the value to
             var v = Value;
-            var vm = editedmtextcode;
             // When a field or format code is pending, the raw code is written instead of the plain
             // value so the drawing keeps the field or format.
             if (editedmtextcode != null)
@@ -714,7 +702,6 @@ namespace BrimeBex
         {
 
             abref2.BlockReference.UpgradeOpen();
-            Point3d pos = abref2.BlockReference.Position;
             // Sets the dynamic property named by the tag to the effective text, then commits and
             // refreshes the bound cell.
             abref2.SetDynProp(BrefData.TagFromDynamicProp(tag), Value);
