@@ -226,7 +226,7 @@ End Class
 Public Class StartUp_Class_0
     Implements Autodesk.AutoCAD.Runtime.IExtensionApplication
     ''' <summary>
-    ''' Called by AutoCAD when the assembly loads. The patch call runs before StartUp_Class_1.Init
+    ''' Called by AutoCAD when the assembly loads. RegisterResolver runs before StartUp_Class_1.Init
     ''' in that order.
     ''' </summary>
     Public Sub Initialize() Implements Autodesk.AutoCAD.Runtime.IExtensionApplication.Initialize 'Called on netload
